@@ -1,4 +1,5 @@
 Imports Microsoft.Win32
+Imports System.Windows.Forms
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -30,3 +31,40 @@ Public Class MiridorFolder
         Directory.Delete(Folder, True)
     End Sub
 End Class
+
+''' <summary>
+''' Shows a dialog through show() and plays the steps on the topmost form from a timer: each step runs on
+''' every tick until it answers True. The dialog is closed when a step has waited 30 seconds.
+''' </summary>
+Public Module Dialog
+    Public Function Drive(Of T)(show As Func(Of T), ParamArray steps As Func(Of Form, Boolean)()) As T
+        Dim index As Integer = 0
+        Dim started As DateTime = DateTime.Now
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick, Sub()
+                                       Dim form As Form = Application.OpenForms.OfType(Of Form).LastOrDefault(Function(f) f.Visible)
+                                       If form Is Nothing OrElse index >= steps.Length Then Return
+                                       If steps(index)(form) Then
+                                           index += 1 : started = DateTime.Now
+                                       ElseIf (DateTime.Now - started).TotalSeconds > 30 Then
+                                           form.Close()
+                                       End If
+                                   End Sub
+            timer.Start()
+            Dim result As T = show()
+            Assert.Equal(steps.Length, index)
+            Return result
+        End Using
+    End Function
+
+    Public Function Find(Of TControl As Control)(form As Form, name As String) As TControl
+        Return DirectCast(form.Controls.Find(name, True)(0), TControl)
+    End Function
+
+    Public Function Click(name As String) As Func(Of Form, Boolean)
+        Return Function(form)
+                   Find(Of Button)(form, name).PerformClick()
+                   Return True
+               End Function
+    End Function
+End Module
