@@ -13,20 +13,18 @@ Public Class MiridorFolder
     Private ReadOnly saved As String = CStr(Registry.LocalMachine.OpenSubKey(AppPaths).GetValue("Path"))
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
 
-    Public Sub New(ini As String, Optional devMode As Boolean = False)
+    Public Sub New(ini As String)
         Directory.CreateDirectory(Folder)
         File.Copy(Path.Combine(saved, "miridor.exe"), Path.Combine(Folder, "miridor.exe"))
         File.WriteAllText(Path.Combine(Folder, "miridor.ini"), ini)
         Using key = Registry.LocalMachine.CreateSubKey(AppPaths)
             key.SetValue("Path", Folder & "\;D:\other")
-            key.SetValue("DevMode", devMode.ToString())
         End Using
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Using key = Registry.LocalMachine.CreateSubKey(AppPaths)
             key.SetValue("Path", saved)
-            key.SetValue("DevMode", "False")
         End Using
         Directory.Delete(Folder, True)
     End Sub

@@ -36,7 +36,17 @@ Public Class UpdateTests
 
     <Fact>
     Public Sub SkipAnswersNoAndIsHiddenWhenTheUpdateIsNeeded()
-        Assert.False(Dialog.Drive(AddressOf Installed("2.1.61", "2.1.55").Update, Click("btCancel")))
+        ' In DevMode the setup comes from the web service's download folder.
+        Dim devMode = Installed("2.1.61", "2.1.55")
+        devMode.DevMode = True
+        Dim webFile As String = Nothing
+        Assert.False(Dialog.Drive(AddressOf devMode.Update,
+            Function(form)
+                webFile = Find(Of TextBox)(form, "txtWebFile").Text
+                Return True
+            End Function,
+            Click("btCancel")))
+        Assert.Equal("http://ws.miridor.example/download/miridor-2-1-61/setup.exe", webFile)
         Dim miridor = Installed("2.1.61", "2.1.61")
         Assert.True(miridor.IsUpdateNeeded)
         Assert.False(Dialog.Drive(AddressOf miridor.Update,
