@@ -13,6 +13,8 @@ Imports Microsoft.Data.Sqlite
 
 Module Program
     Private dataFolder As String
+    ' The master database's ProductVersion as TDS sends it: major, minor, build (2 bytes).
+    Private serverVersion As Byte()
 
     Sub Main(args As String())
         dataFolder = args(2)
@@ -26,14 +28,13 @@ Module Program
                 command.ExecuteNonQuery()
             End Using
         Next
-        Dim listener As New TcpListener(IPAddress.Loopback, CInt(args(0)))
-        listener.Start()
-        Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:{0}", args(0))
-        Do
-            Dim client As TcpClient = listener.AcceptTcpClient()
-            Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-            worker.Start()
-        Loop
+        Using master As New SqliteConnection("Data Source=" & Path.Combine(dataFolder, "master.db")),
+              command As New SqliteCommand("select value from ServerProperty where name = 'ProductVersion'", master)
+            master.Open()
+            Dim version As New Version(CStr(command.ExecuteScalar()))
+            serverVersion = {CByte(version.Major), CByte(version.Minor), CByte(version.Build >> 8), CByte(version.Build And &HFF)}
+        End Using
+        Listen(CInt(args(0)), "SQL Server stand-in", AddressOf Serve)
     End Sub
 
     Private Sub Serve(client As TcpClient)
@@ -106,9 +107,8 @@ Module Program
 
     ' Pre-login answer: the server's version, no encryption, the instance accepted, no MARS.
     Private Sub PreLogin(tokens As Tokens)
-        Dim version As Version = ServerVersion()
         Dim options As Byte()() = {
-            New Byte() {CByte(version.Major), CByte(version.Minor), CByte(version.Build >> 8), CByte(version.Build And &HFF), 0, 0},
+            serverVersion.Concat({0, 0}).ToArray(),
             New Byte() {2}, New Byte() {0}, New Byte() {0}}
         Dim offset As Integer = options.Length * 5 + 1
         For i As Integer = 0 To options.Length - 1
@@ -121,14 +121,6 @@ Module Program
             tokens.Bytes(value)
         Next
     End Sub
-
-    Private Function ServerVersion() As Version
-        Using master As New SqliteConnection("Data Source=" & Path.Combine(dataFolder, "master.db")),
-              command As New SqliteCommand("select value from ServerProperty where name = 'ProductVersion'", master)
-            master.Open()
-            Return New Version(CStr(command.ExecuteScalar()))
-        End Using
-    End Function
 
     ' LOGIN7: the login's database picks the database file; an unknown one is refused.
     Private Function Login(message As Byte(), tokens As Tokens) As SqliteConnection
@@ -152,8 +144,7 @@ Module Program
         Dim dbName As String = Path.GetFileNameWithoutExtension(filename)
         tokens.Token(&HE3, Sub(t) t.Bytes(1).BString(dbName).BString("master"))
         tokens.Token(&HE3, Sub(t) t.Bytes(7, 5).Bytes(Tokens.Collation).Bytes(0))
-        Dim version As Version = ServerVersion()
-        tokens.Token(&HAD, Sub(t) t.Bytes(1, &H74, 0, 0, 4).BString("").Bytes(CByte(version.Major), CByte(version.Minor), CByte(version.Build >> 8), CByte(version.Build And &HFF)))
+        tokens.Token(&HAD, Sub(t) t.Bytes(1, &H74, 0, 0, 4).BString("").Bytes(serverVersion))
         tokens.Done(&HFD, 0, 0)
         Return db
     End Function

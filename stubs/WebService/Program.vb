@@ -21,14 +21,7 @@ Module Program
     Sub Main(args As String())
         calls = args(1) : commands = args(2) : downloads = Path.GetFullPath(args(3))
         Directory.CreateDirectory(calls)
-        Dim listener As New TcpListener(IPAddress.Loopback, CInt(args(0)))
-        listener.Start()
-        Console.WriteLine("Web stand-in listening on 127.0.0.1:{0}", args(0))
-        Do
-            Dim client As TcpClient = listener.AcceptTcpClient()
-            Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-            worker.Start()
-        Loop
+        Listen(CInt(args(0)), "Web stand-in", AddressOf Serve)
     End Sub
 
     Private Sub Serve(client As TcpClient)
