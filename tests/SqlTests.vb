@@ -30,13 +30,14 @@ Public Class SqlTests
     Public Sub RefusedDatabaseAndUnreachableServerAreUnknown()
         Using New MiridorFolder("[Main]" & vbLf & "Server=127.0.0.1,14330" & vbLf & "Database=MIRIDOR" & vbLf & "User=miridor" & vbLf & "Password=miridor" & vbLf & "Default=1" & vbLf &
                                 "[Gone]" & vbLf & "Server=127.0.0.1,14330" & vbLf & "Database=NOPE" & vbLf & "User=miridor" & vbLf & "Password=miridor" & vbLf &
+                                "[Archive]" & vbLf & "Server=127.0.0.1,14330" & vbLf & "Database=" & vbLf & "User=miridor" & vbLf & "Password=miridor" & vbLf &
                                 "[Off]" & vbLf & "Server=127.0.0.1,14339" & vbLf & "Database=MIRIDOR" & vbLf & "User=miridor" & vbLf & "Password=miridor")
             Dim pc As New Pc()
             CheckAll(pc)
             Dim databases As List(Of Requirement) = pc.Requirements.FindAll(Function(r) r.Name = "AvoDb")
-            Assert.Equal({"Miridor Db Schema 2.01.55", "Unknown", "Unknown"}, databases.Select(Function(r) r.FriendlyVersion))
-            Assert.Null(databases(1).Version)
-            Assert.False(databases(1).Status)
+            Assert.Equal({"Unknown", "Miridor Db Schema 2.01.55", "Unknown", "Unknown"}, databases.Select(Function(r) r.FriendlyVersion))
+            Assert.Null(databases(2).Version)
+            Assert.False(databases(2).Status)
             Assert.Equal("Microsoft SQL Server 2014", pc.Requirements.Find(Function(r) r.Name = "127.0.0.1,14330").FriendlyVersion)
             Dim off As Requirement = pc.Requirements.Find(Function(r) r.Name = "127.0.0.1,14339")
             Assert.Equal("Unknown", off.FriendlyVersion)

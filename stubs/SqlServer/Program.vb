@@ -139,7 +139,7 @@ Module Program
         db.Open()
         Using attach As New SqliteCommand("attach database $file as master", db)
             attach.Parameters.AddWithValue("$file", Path.Combine(dataFolder, "master.db"))
-            If Not name.Equals("master", StringComparison.OrdinalIgnoreCase) Then attach.ExecuteNonQuery()
+            attach.ExecuteNonQuery()
         End Using
         Dim dbName As String = Path.GetFileNameWithoutExtension(filename)
         tokens.Token(&HE3, Sub(t) t.Bytes(1).BString(dbName).BString("master"))
