@@ -4,11 +4,9 @@
 ' the server's own properties. Only the T-SQL forms that Miridor Check sends are mapped.
 ' Usage: SqlServer PORT SEED_FOLDER DATA_FOLDER
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports System.Threading
 Imports Microsoft.Data.Sqlite
 
 Module Program

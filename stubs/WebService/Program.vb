@@ -6,7 +6,6 @@
 ' http_proxy to it), at a steady rate as over a network; a missing file is a 404.
 ' Usage: WebService PORT CALLS COMMANDS DOWNLOADS
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
@@ -68,8 +67,12 @@ Module Program
         stream.Write(data, 0, data.Length)
     End Sub
 
+    Private Sub Head(stream As Stream, status As String, contentType As String, length As Long)
+        Write(stream, String.Format("HTTP/1.1 {0}{3}Content-Type: {1}{3}Content-Length: {2}{3}Connection: close{3}{3}", status, contentType, length, vbCrLf))
+    End Sub
+
     Private Sub Respond(stream As Stream, status As String, contentType As String, body As Byte())
-        Write(stream, String.Format("HTTP/1.1 {0}{3}Content-Type: {1}{3}Content-Length: {2}{3}Connection: close{3}{3}", status, contentType, body.Length, vbCrLf))
+        Head(stream, status, contentType, body.Length)
         stream.Write(body, 0, body.Length)
     End Sub
 
@@ -93,7 +96,7 @@ Module Program
             Return
         End If
         Using file As FileStream = IO.File.OpenRead(filename)
-            Write(stream, String.Format("HTTP/1.1 200 OK{1}Content-Type: application/octet-stream{1}Content-Length: {0}{1}Connection: close{1}{1}", file.Length, vbCrLf))
+            Head(stream, "200 OK", "application/octet-stream", file.Length)
             Dim buffer(16383) As Byte
             Dim read As Integer = file.Read(buffer, 0, buffer.Length)
             While read > 0
