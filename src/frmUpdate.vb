@@ -21,9 +21,9 @@ Public Class frmUpdate
 
             Select Case currentMiridor.DevMode
                 Case Not DevEnv
-                    basePath = "http://download.miridor.example"
+                    basePath = "https://download.miridor.example"
                 Case DevEnv
-                    basePath = "http://ws.miridor.example/download"
+                    basePath = "https://ws.miridor.example/download"
             End Select
 
             Return basePath

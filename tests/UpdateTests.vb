@@ -26,7 +26,7 @@ Public Class UpdateTests
                 Return Find(Of Button)(form, "btCancel").Visible
             End Function,
             Click("btOk")))
-        Assert.Equal({"2.1.60.0", "2.1.55", "2.1.61", "http://download.miridor.example/miridor-2-1-61/setup.exe"}, shown)
+        Assert.Equal({"2.1.60.0", "2.1.55", "2.1.61", "https://download.miridor.example/miridor-2-1-61/setup.exe"}, shown)
         For i As Integer = 1 To 100
             If File.Exists(log) Then Exit For
             Thread.Sleep(100)
@@ -46,7 +46,7 @@ Public Class UpdateTests
                 Return True
             End Function,
             Click("btCancel")))
-        Assert.Equal("http://ws.miridor.example/download/miridor-2-1-61/setup.exe", webFile)
+        Assert.Equal("https://ws.miridor.example/download/miridor-2-1-61/setup.exe", webFile)
         Dim miridor = Installed("2.1.61", "2.1.61")
         Assert.True(miridor.IsUpdateNeeded)
         Assert.False(Dialog.Drive(AddressOf miridor.Update,
