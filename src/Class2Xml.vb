@@ -20,7 +20,7 @@ Public MustInherit Class Class2Xml
       Using writer As XmlWriter = XmlWriter.Create(sw, settings)
         Dim names As New XmlSerializerNamespaces
         names.Add(String.Empty, String.Empty)
-        serializer.Serialize(writer, Me)
+        serializer.Serialize(writer, Me, names)
       End Using
       result = sw.ToString
     Catch ex As Exception

@@ -25,8 +25,8 @@ Public Class Miridor
   Public Property IsUpdateNeeded As Boolean
     Get
       ' An update is needed only when a newer version exists and the installed one is also below
-      ' the minimum; both tests compare the versions as strings.
-      Return (IsNewVersionAvailable And (ExeFileVersion < ExeMinVersion))
+      ' the minimum; both tests compare the versions part by part as numbers.
+      Return (IsNewVersionAvailable And (AsVersion(ExeFileVersion) < AsVersion(ExeMinVersion)))
     End Get
     Set(ByVal value As Boolean)
       ' XmlSerializer needs a setter to write this attribute; reading back a document that
@@ -38,12 +38,19 @@ Public Class Miridor
   <XmlAttribute()>
   Public Property IsNewVersionAvailable As Boolean
     Get
-      Return (ExeFileVersion < ExeDbVersion)
+      Return (AsVersion(ExeFileVersion) < AsVersion(ExeDbVersion))
     End Get
     Set(ByVal value As Boolean)
       Throw New ReadOnlyException
     End Set
   End Property
+
+  ' A missing or unreadable version counts as 0.0, below any other, as an empty text did.
+  Private Shared Function AsVersion(ByVal value As String) As Version
+    Dim result As Version = Nothing
+    If Version.TryParse(value, result) Then Return result
+    Return New Version(0, 0)
+  End Function
 
   <XmlIgnore()>
   Public Property DevMode As Boolean
@@ -69,8 +76,9 @@ Public Class Miridor
     Dim res As Boolean = False
     If Not (String.IsNullOrEmpty(ExeFileVersion)) Then
       If (IsNewVersionAvailable Or IsUpdateNeeded) Then
-        Dim frm As New frmUpdate(Me)
-        res = frm.ShowDialog() = DialogResult.Yes
+        Using frm As New frmUpdate(Me)
+          res = frm.ShowDialog() = DialogResult.Yes
+        End Using
       End If
     End If
     Return (res)

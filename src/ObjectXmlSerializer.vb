@@ -42,6 +42,7 @@ Public Class ObjectXmlSerializer(Of T)
             End Using
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            Throw
         End Try
     End Sub
 

@@ -104,8 +104,8 @@ Public Class Pc
         Get
             Dim architecture As String = Environment.GetEnvironmentVariable("PROCESSOR_ARCHITECTURE")
             ' Only "AMD64" counts as 64-bit. In a 32-bit process on 64-bit Windows this
-            ' variable reads "x86", so the value follows the process, not the OS.
-            Return ((architecture = "AMD64"))
+            ' variable reads "x86" and PROCESSOR_ARCHITEW6432 holds the OS's "AMD64".
+            Return ((architecture = "AMD64") OrElse Environment.GetEnvironmentVariable("PROCESSOR_ARCHITEW6432") = "AMD64")
         End Get
         Set(ByVal value As Boolean)
             Throw New ReadOnlyException()
@@ -425,8 +425,7 @@ Public Class Pc
     End Sub
 
     Private Sub CheckOsRequirement(ByVal requirement As Requirement)
-        ' Bitness comes from Is64, so it follows PROCESSOR_ARCHITECTURE as seen by this
-        ' process.
+        ' Bitness comes from Is64, so it follows the OS, not this process.
         requirement.FriendlyVersion = [My].Computer.Info.OSFullName & " " & IIf(Is64, "64 bits", "32 bits").ToString()
         requirement.Version = Environment.OSVersion.Version
     End Sub
@@ -697,6 +696,8 @@ Public Class Pc
                     command.Connection.Close()
                 End If
             Catch sqlEx As SqlClient.SqlException
+            Finally
+                connection.Close()
             End Try
             If Not String.IsNullOrEmpty(server.Version) Then
                 requirementsServer.FriendlyVersion = server.Version
@@ -722,10 +723,10 @@ Public Class Pc
                 command.CommandType = CommandType.Text
                 command.Connection = connection
                 command.Connection.Open()
-                ' TrimEnd with "00".ToCharArray() strips every trailing '0' character, not a
-                ' "00" pair. For example, "2.01.5500" becomes "2.01.55", but "2.01.50" becomes
-                ' "2.01.5".
-                db.Version = Convert.ToString(command.ExecuteScalar()).Trim().TrimEnd("00".ToCharArray())
+                ' A last part of four digits or more drops one trailing "00" pair. For example,
+                ' "2.01.5500" becomes "2.01.55" and "2.01.0000" becomes "2.01.00", while
+                ' "2.01.50" stays as it is.
+                db.Version = System.Text.RegularExpressions.Regex.Replace(Convert.ToString(command.ExecuteScalar()).Trim(), "(\d\d)00$", "$1")
                 command.Connection.Close()
                 command.Connection.Dispose()
             End If

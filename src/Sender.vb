@@ -46,10 +46,11 @@ Public Class Sender
             Dim avo As New MiridorWS.Miridor()
             Dim pcXml = pc.ToXml
             Dim sqlXml As String = GetSqlXml()
-            Dim updateCommand As String = avo.GetInfoUser(pc.Id, pc.UserDomainName, pc.MachineName, pc.UserName, AvoVersion, pcXml, sqlXml).Replace("GO", "|")
+            Dim updateCommand As String = avo.GetInfoUser(pc.Id, pc.UserDomainName, pc.MachineName, pc.UserName, AvoVersion, pcXml, sqlXml)
 
             If Not String.IsNullOrEmpty(updateCommand) Then
-                Dim commands As String() = updateCommand.Split("|"c)
+                ' GO separates the commands only on a line of its own
+                Dim commands As String() = System.Text.RegularExpressions.Regex.Split(updateCommand, "^[ \t]*GO[ \t]*\r?$", System.Text.RegularExpressions.RegexOptions.Multiline)
                 For Each command As String In commands
                     ExecuteSqlCommand(command)
                 Next

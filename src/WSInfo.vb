@@ -26,8 +26,8 @@ Public Class XmlSource
     <Xml.Serialization.XmlAttribute("Version")>
     Public Property SerializableVersion() As String
         Get
-            ' Version must be set before serializing.
-            Return Version.ToString
+            ' Without a Version the attribute is left out.
+            Return If(Version Is Nothing, Nothing, Version.ToString)
         End Get
         Set(value As String)
             Throw New System.Data.ReadOnlyException

@@ -95,6 +95,8 @@ Public Class frmUpdate
         btOk.Text = "&Cancel"
         ControlBox = False
 
+        If Not IO.Directory.Exists(localPath) Then IO.Directory.CreateDirectory(localPath)
+
         Dim uri As New Uri(txtWebFile.Text)
 
         Web.DownloadFileAsync(uri, txtLocalFile.Text)
@@ -105,8 +107,10 @@ Public Class frmUpdate
 
         ControlBox = True
 
-        If e.Cancelled Then
+        If e.Cancelled Or e.Error IsNot Nothing Then
 
+            If Not e.Cancelled Then MessageBox.Show("An error occured while downloading the setup program." & vbCrLf & e.Error.Message)
+            btOk.Text = "&Update"
             ProgressBar1.Value = 0
             btOk.Enabled = True
 

@@ -25,6 +25,7 @@ Public Class ConfigTests
         For Each copy As DataBase In {fromFile, fromString}
             Assert.Equal({"MIRIDOR", "2.01.55", "Cabinet Dupont"}, {copy.Name, copy.Version, copy.CabName})
         Next
+        Assert.ThrowsAny(Of IOException)(Sub() ObjectXmlSerializer(Of DataBase).ToXml(db, Path.Combine(filename, "db.xml")))
         File.Delete(filename)
     End Sub
 End Class

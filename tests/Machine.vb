@@ -32,7 +32,8 @@ End Class
 
 ''' <summary>
 ''' Shows a dialog through show() and plays the steps on the topmost form from a timer: each step runs on
-''' every tick until it answers True. The dialog is closed when a step has waited 30 seconds.
+''' every tick until it answers True. The topmost form is closed when a step, or the end of the steps,
+''' has waited 30 seconds.
 ''' </summary>
 Public Module Dialog
     Public Function Drive(Of T)(show As Func(Of T), ParamArray steps As Func(Of Form, Boolean)()) As T
@@ -41,8 +42,8 @@ Public Module Dialog
         Using timer As New Timer With {.Interval = 50}
             AddHandler timer.Tick, Sub()
                                        Dim form As Form = Application.OpenForms.OfType(Of Form).LastOrDefault(Function(f) f.Visible)
-                                       If form Is Nothing OrElse index >= steps.Length Then Return
-                                       If steps(index)(form) Then
+                                       If form Is Nothing Then Return
+                                       If index < steps.Length AndAlso steps(index)(form) Then
                                            index += 1 : started = DateTime.Now
                                        ElseIf (DateTime.Now - started).TotalSeconds > 30 Then
                                            form.Close()

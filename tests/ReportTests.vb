@@ -18,6 +18,9 @@ Public Class ReportTests
         Assert.Contains("<NetVersion Version=""4.8.9032"" />", xml)
         Assert.Contains("<Office WordVersion=""2016-x86"" ExcelVersion=""2013-x64"" />", xml)
         Assert.Contains("<Requirement Name=""Word"" FriendlyName=""Microsoft Word"" FriendlyVersion=""Microsoft Word 2016 32 bits"" Version=""16.0"" MinimalVersion=""12.0"" Status=""true"" />", xml)
+        ' A source without a version leaves its Version attribute out.
+        pc.xmlSource = New XmlSource(XmlSourceType.Miridor, Nothing)
+        Assert.Contains("<xmlSource Name=""Miridor"" />", pc.ToXml())
     End Sub
 
     <Fact>

@@ -21,7 +21,7 @@ Public Class SendTests
     Public Sub CheckRequirementsWritesAndSendsTheReportThenRunsTheAnsweredCommands()
         Dim known As Integer = Directory.GetFiles(Path.Combine(Web, "calls")).Length
         File.WriteAllText(Path.Combine(Web, "commands.sql"), "insert into ClientLog values ('PC-TEST', 'test', 'Sender', '2026-12-14')" & vbCrLf & "GO" & vbCrLf &
-                                                            "update ClientLog set program = 'Sender answered' where host = 'PC-TEST'")
+                                                            "update ClientLog set program = 'Sender GOOD' where host = 'PC-TEST'")
         Dim pc As New Pc()
         Try
             pc.CheckRequirements()
@@ -36,7 +36,7 @@ Public Class SendTests
             ' The commands run after the call: a later report's SqlClientLog shows them.
             For i As Integer = 1 To 20
                 pc.SendXml()
-                If NextCall(known + i).Element(ns + "DbXml").Value.Contains("<Client Host=""PC-TEST"" Login=""test"" Program=""Sender answered""") Then Return
+                If NextCall(known + i).Element(ns + "DbXml").Value.Contains("<Client Host=""PC-TEST"" Login=""test"" Program=""Sender GOOD""") Then Return
             Next
             Assert.Fail("the answered commands did not change the database")
         Finally

@@ -1,4 +1,13 @@
 Public Class SqlTests
+    Private Shared Sub Execute(sql As String)
+        Using connection As New SqlClient.SqlConnection("Server=127.0.0.1,14330;Database=MIRIDOR;User ID=miridor;Password=miridor")
+            connection.Open()
+            Using command As New SqlClient.SqlCommand(sql, connection)
+                command.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
     Private Shared Sub CheckAll(pc As Pc)
         pc.Init()
         For Each req As Requirement In pc.Requirements
@@ -24,6 +33,20 @@ Public Class SqlTests
         Dim miridor As Requirement = pc.Requirements.Find(Function(r) r.Name = "Miridor")
         Assert.Equal("DordeRex Miridor 2.1.60.0", miridor.FriendlyVersion)
         Assert.True(miridor.Status)
+    End Sub
+
+    <Fact>
+    Public Sub SchemaVersionDropsOneTrailingZeroPair()
+        Execute("update avoregistry set reg_version_db = '2.02.0000'")
+        Try
+            Dim pc As New Pc()
+            CheckAll(pc)
+            Dim db As Requirement = pc.Requirements.Find(Function(r) r.Name = "AvoDb")
+            Assert.Equal("Miridor Db Schema 2.02.00", db.FriendlyVersion)
+            Assert.Equal(New Version(2, 2, 0), db.Version)
+        Finally
+            Execute("update avoregistry set reg_version_db = '2.01.5500'")
+        End Try
     End Sub
 
     <Fact>

@@ -49,6 +49,10 @@ Public Class UpdateTests
         Assert.Equal("https://ws.miridor.example/download/miridor-2-1-61/setup.exe", webFile)
         Dim miridor = Installed("2.1.61", "2.1.61")
         Assert.True(miridor.IsUpdateNeeded)
+        ' Versions compare part by part: 10.0 is newer than 9.9.
+        Dim newer = Installed("9.9.0", "9.9.0")
+        newer.ExeFileVersion = "10.0.0.0"
+        Assert.False(newer.IsNewVersionAvailable)
         Assert.False(Dialog.Drive(AddressOf miridor.Update,
             Function(form)
                 Assert.False(Find(Of Button)(form, "btCancel").Visible)
@@ -73,28 +77,33 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub CancelStopsTheDownloadAndLeavesNoFile()
+    Public Sub CancelStopsTheDownloadAndLeavesNoFileThenUpdateStartsAgain()
+        If Directory.Exists(Path.GetDirectoryName(LocalSetup("9.9.9"))) Then Directory.Delete(Path.GetDirectoryName(LocalSetup("9.9.9")), True)
+        ' The setup, padded so that its download takes a while.
+        Dim setup As Byte() = File.ReadAllBytes(Path.Combine(Downloads, "miridor-2-1-61", "setup.exe"))
+        Array.Resize(setup, 4 * 1024 * 1024)
         Directory.CreateDirectory(Path.Combine(Downloads, "miridor-9-9-9"))
-        File.WriteAllBytes(Path.Combine(Downloads, "miridor-9-9-9", "setup.exe"), New Byte(4 * 1024 * 1024) {})
-        Assert.False(Dialog.Drive(AddressOf Installed("9.9.9", "2.1.55").Update,
+        File.WriteAllBytes(Path.Combine(Downloads, "miridor-9-9-9", "setup.exe"), setup)
+        Assert.True(Dialog.Drive(AddressOf Installed("9.9.9", "2.1.55").Update,
             Click("btOk"),
             Function(form) Find(Of ProgressBar)(form, "ProgressBar1").Value > 0,
             Click("btOk"),
-            Function(form) Find(Of Button)(form, "btOk").Enabled AndAlso Find(Of ProgressBar)(form, "ProgressBar1").Value = 0,
-            Click("btCancel")))
-        Assert.False(File.Exists(LocalSetup("9.9.9")))
+            Function(form) Find(Of Button)(form, "btOk").Enabled AndAlso Find(Of ProgressBar)(form, "ProgressBar1").Value = 0 AndAlso Not File.Exists(LocalSetup("9.9.9")),
+            Click("btOk")))
+        Assert.True(File.Exists(LocalSetup("9.9.9")))
     End Sub
 
     <Fact>
     Public Sub VersionWithoutSetupOnTheSiteStartsNothing()
-        ' Mono's WebClient leaves an empty file for the 404: it does not start, and a message says so.
+        ' The 404 is told in a message; the dialog stays open, with no file left.
         Assert.False(Dialog.Drive(AddressOf Installed("3.0.0", "2.1.55").Update,
             Click("btOk"),
             Function(box)
                 If box.Name = "frmUpdate" Then Return False
                 box.Close()
                 Return True
-            End Function))
-        Assert.Equal(0L, New FileInfo(LocalSetup("3.0.0")).Length)
+            End Function,
+            Function(form) Find(Of Button)(form, "btOk").Text = "&Update" AndAlso Click("btCancel")(form)))
+        Assert.False(File.Exists(LocalSetup("3.0.0")))
     End Sub
 End Class
