@@ -1,6 +1,8 @@
 Public Class SqlTests
+    ' Runs sql on the database of the default profile, the one that Pc checks.
     Private Shared Sub Execute(sql As String)
-        Using connection As New SqlClient.SqlConnection("Server=127.0.0.1,14330;Database=MIRIDOR;User ID=miridor;Password=miridor")
+        Dim profile = New Global.Miridor.Common.Library.IniFile().DbProfiles.DefaultDbProfile
+        Using connection As New SqlClient.SqlConnection(New Global.Miridor.Common.Library.DbHelper(profile, False).ConnectionString)
             connection.Open()
             Using command As New SqlClient.SqlCommand(sql, connection)
                 command.ExecuteNonQuery()

@@ -78,7 +78,8 @@ Public Class UpdateTests
 
     <Fact>
     Public Sub CancelStopsTheDownloadAndLeavesNoFileThenUpdateStartsAgain()
-        If Directory.Exists(Path.GetDirectoryName(LocalSetup("9.9.9"))) Then Directory.Delete(Path.GetDirectoryName(LocalSetup("9.9.9")), True)
+        Dim folder As String = Path.GetDirectoryName(LocalSetup("9.9.9"))
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
         ' The setup, padded so that its download takes a while.
         Dim setup As Byte() = File.ReadAllBytes(Path.Combine(Downloads, "miridor-2-1-61", "setup.exe"))
         Array.Resize(setup, 4 * 1024 * 1024)
