@@ -95,16 +95,16 @@ Public Class Miridor
       Dim exeName As String = "miridor.exe"
       Dim subKey As String = String.Format("SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\{0}", exeName)
       ' Read-only open; if the key is missing, every property keeps its default.
-      Dim hey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(subKey, False)
-      If Not (IsNothing(hey)) Then
+      Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(subKey, False)
+      If Not (IsNothing(key)) Then
         Dim value As Object = Nothing
-        value = hey.GetValue("Path")
+        value = key.GetValue("Path")
         If Not (IsNothing(value)) Then
           Me.Path = value.ToString
         Else
           Me.Path = String.Empty
         End If
-        value = hey.GetValue("DevMode")
+        value = key.GetValue("DevMode")
         If Not (IsNothing(value)) Then
           ' CBool throws on a non-boolean value, which skips reading the file version.
           Me.DevMode = CBool(value)
