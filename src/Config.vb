@@ -26,7 +26,7 @@ Public Class Config
         Else
             result = New Config
             With result
-                ._Id = Guid.NewGuid
+                .Id = Guid.NewGuid
             End With
             result.ToXml()
         End If
