@@ -604,9 +604,6 @@ Public Class Pc
             ' Registry versions are read from the default profile's database only, independent
             ' of the per-database checks.
             If Not IsNothing(Me.Miridor.DbProfiles) AndAlso Me.Miridor.DbProfiles.Count > 0 Then
-                Dim Server As String = Me.Miridor.DbProfiles.DefaultDbProfile.Server
-                Dim databaseName As String = Me.Miridor.DbProfiles.DefaultDbProfile.Database
-
                 Dim helper As Global.Miridor.Common.Library.DbHelper = New Global.Miridor.Common.Library.DbHelper(Me.Miridor.DbProfiles.DefaultDbProfile, Me.DevMode)
 
                 Dim connectionString As String = helper.ConnectionString
@@ -810,7 +807,6 @@ Public Class Pc
         Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly()
         ' "hh" is a 12-hour clock with no AM/PM marker.
         Dim greeting As String = String.Format("Hello World from {0} in {1} @ {2}", myAssembly.FullName, myAssembly.CodeBase, Global.Microsoft.VisualBasic.DateAndTime.Now.ToString("hh:mm:ss dd/MM/yyyy"))
-        greeting = greeting
         Return greeting
     End Function
 #End Region
