@@ -121,7 +121,7 @@ Public Class Pc
     End Property
     Public Property CPU As String
         Get
-            Return CStr([My].Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\HARDWARE\DESCRIPTION\System\CentralProcessor\0", "ProcessorNameString", ""))
+            Return CStr(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\HARDWARE\DESCRIPTION\System\CentralProcessor\0", "ProcessorNameString", ""))
         End Get
         Set(value As String)
             Throw New ReadOnlyException()
@@ -137,7 +137,7 @@ Public Class Pc
     End Property
     Public Property OSVersion As String
         Get
-            Return [My].Computer.Info.OSVersion
+            Return My.Computer.Info.OSVersion
         End Get
         Set(value As String)
             Throw New ReadOnlyException()
@@ -145,7 +145,7 @@ Public Class Pc
     End Property
     Public Property OSPlatform As String
         Get
-            Return [My].Computer.Info.OSPlatform
+            Return My.Computer.Info.OSPlatform
         End Get
         Set(value As String)
             Throw New ReadOnlyException()
@@ -153,7 +153,7 @@ Public Class Pc
     End Property
     Public Property OSFullName As String
         Get
-            Return [My].Computer.Info.OSFullName
+            Return My.Computer.Info.OSFullName
         End Get
         Set(value As String)
             Throw New ReadOnlyException()
@@ -173,7 +173,7 @@ Public Class Pc
     End Property
     Public Property InstalledUICulture As String
         Get
-            Return [My].Computer.Info.InstalledUICulture.ToString()
+            Return My.Computer.Info.InstalledUICulture.ToString()
         End Get
         Set(value As String)
             Throw New ReadOnlyException()
@@ -183,7 +183,7 @@ Public Class Pc
         Get
             ' Bytes are converted to GiB, rounded to two decimals, then rounded again to an
             ' Int32. For example, 8,456,000,000 bytes is 7.88 GiB, reported as 8.
-            Return CType(Math.Round([My].Computer.Info.TotalPhysicalMemory / 1024 / 1024 / 1024, 2), Int32)
+            Return CType(Math.Round(My.Computer.Info.TotalPhysicalMemory / 1024 / 1024 / 1024, 2), Int32)
         End Get
         Set(value As Int32)
             Throw New ReadOnlyException()
@@ -264,7 +264,7 @@ Public Class Pc
 #Region "constructor"
     Public Sub New()
         Try
-            xmlSource = New XmlSource(XmlSourceType.MiridorCheck, [My].Application.Info.Version.ToString)
+            xmlSource = New XmlSource(XmlSourceType.MiridorCheck, My.Application.Info.Version.ToString)
             Me.Miridor = New Miridor()
             Dim iniFilePath As String = Me.Miridor.IniFilePath
             If Not String.IsNullOrEmpty(iniFilePath) Then
@@ -426,7 +426,7 @@ Public Class Pc
 
     Private Sub CheckOsRequirement(ByVal requirement As Requirement)
         ' Bitness comes from Is64, so it follows the OS, not this process.
-        requirement.FriendlyVersion = [My].Computer.Info.OSFullName & " " & IIf(Is64, "64 bits", "32 bits").ToString()
+        requirement.FriendlyVersion = My.Computer.Info.OSFullName & " " & IIf(Is64, "64 bits", "32 bits").ToString()
         requirement.Version = Environment.OSVersion.Version
     End Sub
 
@@ -604,7 +604,7 @@ Public Class Pc
             ' Registry versions are read from the default profile's database only, independent
             ' of the per-database checks.
             If Not IsNothing(Me.Miridor.DbProfiles) AndAlso Me.Miridor.DbProfiles.Count > 0 Then
-                Dim helper As Global.Miridor.Common.Library.DbHelper = New Global.Miridor.Common.Library.DbHelper(Me.Miridor.DbProfiles.DefaultDbProfile, Me.DevMode)
+                Dim helper As New DbHelper(Me.Miridor.DbProfiles.DefaultDbProfile, Me.DevMode)
 
                 Dim connectionString As String = helper.ConnectionString
 
@@ -666,7 +666,7 @@ Public Class Pc
         ' server
         If Not IsNothing(requirementsServer) AndAlso String.IsNullOrEmpty(requirementsServer.FriendlyVersion) Then
             Try
-                Dim helper As Global.Miridor.Common.Library.DbHelper = New Global.Miridor.Common.Library.DbHelper(requirement.dbProfile, Me.DevMode)
+                Dim helper As New DbHelper(requirement.dbProfile, Me.DevMode)
                 Dim connectionString As String = helper.ConnectionString
 
                 If Not String.IsNullOrEmpty(connectionString) Then
@@ -711,7 +711,7 @@ Public Class Pc
         Dim db As DataBase = server.DataBases.Find(Function(d As DataBase) d.Name = requirement.dbProfile.Database)
         Try
             ' database version
-            Dim helper As Global.Miridor.Common.Library.DbHelper = New Global.Miridor.Common.Library.DbHelper(requirement.dbProfile, Me.DevMode)
+            Dim helper As New DbHelper(requirement.dbProfile, Me.DevMode)
             Dim connectionString As String = helper.ConnectionString
             If Not String.IsNullOrEmpty(connectionString) Then
                 connection = New SqlClient.SqlConnection(connectionString)
@@ -742,7 +742,7 @@ Public Class Pc
 
         ' cocode, cabname etc
         Try
-            Dim helper As Global.Miridor.Common.Library.DbHelper = New Global.Miridor.Common.Library.DbHelper(requirement.dbProfile, Me.DevMode)
+            Dim helper As New DbHelper(requirement.dbProfile, Me.DevMode)
             Dim connectionString As String = helper.ConnectionString
             If Not String.IsNullOrEmpty(connectionString) Then
                 connection = New SqlClient.SqlConnection(connectionString)
@@ -784,7 +784,7 @@ Public Class Pc
     Public Function SendXml() As String
         ' calculate complete filename
         Dim xml As String = Me.ToXml()
-        Dim timestamp As String = Global.Microsoft.VisualBasic.DateAndTime.Now.ToString("yyyyMMdd-HHmmss")
+        Dim timestamp As String = Now.ToString("yyyyMMdd-HHmmss")
         ' The file goes under the common application data folder, as DordeRex\Miridor
         ' Check\yyyyMMdd-HHmmss.xml. Two calls in the same second write to the same name, and
         ' WriteAllText overwrites.
@@ -806,7 +806,7 @@ Public Class Pc
     Public Function HelloWorld() As String
         Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly()
         ' "hh" is a 12-hour clock with no AM/PM marker.
-        Dim greeting As String = String.Format("Hello World from {0} in {1} @ {2}", myAssembly.FullName, myAssembly.CodeBase, Global.Microsoft.VisualBasic.DateAndTime.Now.ToString("hh:mm:ss dd/MM/yyyy"))
+        Dim greeting As String = String.Format("Hello World from {0} in {1} @ {2}", myAssembly.FullName, myAssembly.CodeBase, Now.ToString("hh:mm:ss dd/MM/yyyy"))
         Return greeting
     End Function
 #End Region
